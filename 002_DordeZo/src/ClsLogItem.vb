@@ -19,6 +19,19 @@ Friend NotInheritable Class ClsLogItem
         mPrio = pPrio
     End Sub
 
+    ''' <summary>
+    ''' Reads one client entry (COMMENT_LOG) from the front of pData and removes its bytes. The
+    ''' entry keeps the client's time.
+    ''' </summary>
+    Sub New(ByVal pData As List(Of Byte))
+        pData.RemoveAt(0)
+        mProgramSource = ESource.Client
+        mSource = GetString(pData)
+        mMessage = GetString(pData)
+        mPrio = GetByte(pData)
+        mDate = New Date(GetShort(pData), GetByte(pData), GetByte(pData), GetByte(pData), GetByte(pData), GetByte(pData), GetShort(pData))
+    End Sub
+
     Public ReadOnly Property Message() As String
         Get
             Return mMessage

@@ -2,6 +2,14 @@ Module MdlFriend
 
 #Region "Constantes, constants"
 
+    Public Const COMMENCE_LOG As Byte = &H0
+    Public Const COM_OK As Byte = &H1
+    Public Const COM_OK_ANS As Byte = &H1
+    Public Const STARTUP_LOG As Byte = &H10
+    Public Const STARTUP_LOG_ANS As Byte = &H11
+    Public Const csCLOSE_LOG As Byte = &H12
+    Public Const COMMENT_LOG As Byte = &H20
+
     Public Enum ECloseRaison
         Inconnu
         FinPrg
