@@ -17,7 +17,7 @@ Partial Class ProjectInstaller
         lreg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
         ' Creates the Run key when it does not exist.
         If lreg Is Nothing Then lreg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion", True).CreateSubKey("Run")
-        lreg.SetValue("DordeZo", Application.StartupPath & My.Application.Info.AssemblyName & ".exe")
+        lreg.SetValue("DordeZo", GetType(ProjectInstaller).Assembly.Location)
         lreg.Flush()
         lreg.Close()
 
