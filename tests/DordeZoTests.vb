@@ -45,12 +45,7 @@ Friend NotInheritable Class ServiceHost
 End Class
 
 Public Class DordeZoTests
-    Private Const Ends As String = "Arrêt du journal"
     Private Shared ReadOnly FinPrg As Byte() = {&H12, 1}
-
-    Private Shared Function Ended(ByVal pFolder As String) As Boolean
-        Return Directory.Exists(pFolder) AndAlso Journals(pFolder).Length > 0 AndAlso Journals(pFolder).All(Function(j) j.TrimEnd.EndsWith(Ends))
-    End Function
 
     Private Shared Function OpenJournal(ByVal pHost As ServiceHost, ByVal pProgram As String) As Peer
         OpenJournal = New Peer(pHost.Port)

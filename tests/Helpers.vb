@@ -65,6 +65,20 @@ Friend Module Helpers
         Return Directory.GetFiles(pFolder, "*.log").OrderBy(Function(f) f, StringComparer.Ordinal).Select(Function(f) File.ReadAllText(f)).ToArray
     End Function
 
+    ''' <summary>
+    ''' True once the folder holds journals and each ends with "Arrêt du journal". A journal that the
+    ''' server of this process still holds open cannot be read yet.
+    ''' </summary>
+    Public Function Ended(ByVal pFolder As String) As Boolean
+        If Not Directory.Exists(pFolder) Then Return False
+        Try
+            Dim lJournals As String() = Journals(pFolder)
+            Return lJournals.Length > 0 AndAlso lJournals.All(Function(j) j.TrimEnd.EndsWith("Arrêt du journal"))
+        Catch ex As IOException
+            Return False
+        End Try
+    End Function
+
     Public Function Startup(ByVal pProgram As String, ByVal pVersion As String, ByVal pComment As String) As Byte()
         Dim lData As New List(Of Byte) From {&H10}
         For Each lText As String In {pProgram, pVersion, pComment}

@@ -42,15 +42,8 @@ Public Class ObtaToTests
         ''' The journal's lines, once the session has ended it.
         ''' </summary>
         Public Function EndedJournal() As String()
-            Dim lText As String = ""
-            Assert.True(WaitFor(Function()
-                                    Try
-                                        lText = Journals(Journal).Single
-                                    Catch ex As Exception
-                                    End Try
-                                    Return lText.TrimEnd.EndsWith("Arrêt du journal")
-                                End Function))
-            Return lText.Split(vbLf)
+            Assert.True(WaitFor(Function() Ended(Journal)))
+            Return Journals(Journal).Single.Split(vbLf)
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
