@@ -125,6 +125,33 @@ Public Class ObtaToTests
             Assert.True(WaitFor(Function() lFake.Pending))
             lFake.Stop()
         End Using
+        ' A server whose close comes in the same read as its startup answer.
+        Using lServer As New Server(False)
+            Dim lFake As New TcpListener(Net.IPAddress.Loopback, lServer.Port)
+            lFake.Start()
+            ObtaTo.CreateLog("L4", "1.0")
+            Using lSession As TcpClient = lFake.AcceptTcpClient
+                Dim lReply As Byte() = Peer.StartupAnswer.Concat({&H12, 1, 0}).ToArray
+                lSession.GetStream.Write(lReply, 0, lReply.Length)
+                Assert.True(WaitFor(Function() Deconnects.Count > 0))
+            End Using
+            Assert.Equal("DordeZo|V1.00|Logging Service / Service de Journalisation", Connects.Single)
+            Assert.Equal("FinPrg|Fin du programme, application end|", Deconnects.Single)
+            lFake.Stop()
+        End Using
+        ' A server that drops the connection without a word.
+        Assert.True(WaitFor(Function() LanvoZo.ObtaTo.ClsBaseThread.GetObjects(Of ObtaTo).Count = 0))
+        Using lServer As New Server(False)
+            Dim lFake As New TcpListener(Net.IPAddress.Loopback, lServer.Port)
+            lFake.Start()
+            ObtaTo.CreateLog("L4", "1.0")
+            lFake.AcceptTcpClient.Close()
+            Assert.True(WaitFor(Function()
+                                    ObtaTo.AddLog("Src", "après la coupure")
+                                    Return lFake.Pending
+                                End Function))
+            lFake.Stop()
+        End Using
     End Sub
 
     Private Shared Sub DrainTrace()

@@ -49,8 +49,10 @@ Public MustInherit Class ClsBaseThread
             Dim vList As New List(Of ClsBaseThread)
 
             ' The loop works on a copy because ending threads call Remove on the shared list
-            ' while it runs.
-            vList.AddRange(msLstThread)
+            ' while it runs. The copy is taken under the same lock as Add and Remove.
+            SyncLock msLstThread
+                vList.AddRange(msLstThread)
+            End SyncLock
             For Each vObj In vList
                 vObj.StopThread(False, False)
             Next
@@ -97,6 +99,9 @@ Public MustInherit Class ClsBaseThread
                 Thread.Sleep(500)
                 If mCanRun And msCanRun Then ProSubThread()
             Catch ex As Exception
+                ' An aborted thread would raise the abort again at the end of this block and skip
+                ' Remove, so the abort is cancelled and the thread ends below.
+                If TypeOf ex Is ThreadAbortException Then Thread.ResetAbort()
                 Try
                     'si on rencontre une erreur, on appel la routine "utilisateur" et si elle retourne TRUE on boucle
                     If ProErrThread(ex) And msCanRun And mCanRun Then vErr = True

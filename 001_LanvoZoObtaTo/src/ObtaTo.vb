@@ -99,23 +99,27 @@ Public Class ObtaTo
     Public Shared Sub AddLog(ByVal Source As String, ByVal Message As String, Optional ByVal Priority As EPrio = EPrio.Normal)
         Dim vLog As New ClsLogItem(Source, Message, Priority)
 
-        msTraceLog.Enqueue(vLog)
+        SyncLock msTraceLog
+            msTraceLog.Enqueue(vLog)
 
-        While msTraceLog.Count > 10
-            msTraceLog.Dequeue()
-        End While
+            While msTraceLog.Count > 10
+                msTraceLog.Dequeue()
+            End While
+        End SyncLock
 
-        If msObject Is Nothing Then
-            msLstLog.Enqueue(vLog)
-        Else
-            If msObject.IsRun Then
-                ' Older pending entries are flushed first so the server receives entries in order.
-                If msLstLog.Count > 0 Then AddLog()
-                msObject.AddLog(vLog)
-            Else
+        SyncLock msLstLog
+            If msObject Is Nothing Then
                 msLstLog.Enqueue(vLog)
+            Else
+                If msObject.IsRun Then
+                    ' Older pending entries are flushed first so the server receives entries in order.
+                    If msLstLog.Count > 0 Then AddLog()
+                    msObject.AddLog(vLog)
+                Else
+                    msLstLog.Enqueue(vLog)
+                End If
             End If
-        End If
+        End SyncLock
 
         Try
             RaiseEvent NewLog(vLog)
@@ -176,11 +180,13 @@ Public Class ObtaTo
     ''' <remarks></remarks>
     Friend Shared Event NewLog As EvtNewLog
     Friend Shared Function GetNextLog() As ClsLogItem
-        If msTraceLog.Count > 0 Then
-            Return msTraceLog.Dequeue
-        Else
-            Return Nothing
-        End If
+        SyncLock msTraceLog
+            If msTraceLog.Count > 0 Then
+                Return msTraceLog.Dequeue
+            Else
+                Return Nothing
+            End If
+        End SyncLock
     End Function
     Friend Shared Function CountNextLog() As Integer
         Return msTraceLog.Count
@@ -196,9 +202,11 @@ Public Class ObtaTo
             msObject = Nothing
             Exit Sub
         End If
-        While (msLstLog.Count > 0)
-            msObject.AddLog(msLstLog.Dequeue())
-        End While
+        SyncLock msLstLog
+            While (msLstLog.Count > 0)
+                msObject.AddLog(msLstLog.Dequeue())
+            End While
+        End SyncLock
     End Sub
 
 #End Region
@@ -341,12 +349,15 @@ Public Class ObtaTo
 #Region " Méthodes privées "
     Private Sub AddLog(ByVal pItem As ClsLogItem)
         Try
-            ' With no connection the entry is queued in mLstItems.
-            If (mTCP Is Nothing) Then
-                mLstItems.Enqueue(pItem)
-            Else
-                SendData(pItem.GetArray())
-            End If
+            ' With no connection the entry is queued in mLstItems. The lock keeps the logging
+            ' thread from dequeuing while another thread queues.
+            SyncLock mLstItems
+                If (mTCP Is Nothing) Then
+                    mLstItems.Enqueue(pItem)
+                Else
+                    SendData(pItem.GetArray())
+                End If
+            End SyncLock
         Catch ex As Exception
 
         End Try
@@ -423,18 +434,14 @@ Public Class ObtaTo
                     End If
 
                     Dim comment As String = GetString(tmpLst)
-                    If (tmpLst.Count > 0) Then
-                        'Mauvaise donnée reçues
-
-                        Exit Select
-                    End If
-                    ' A buffer that does not end with a zero byte is treated as still arriving.
-                    If mLstData(mLstData.Count - 1) <> 0 Then
+                    ' It is incomplete only when the comment used up all the bytes and the last
+                    ' byte is not zero.
+                    If tmpLst.Count = 0 AndAlso mLstData(mLstData.Count - 1) <> 0 Then
                         'Données incomplètes
                         Exit Select
                     End If
-                    ' tmpLst is empty at this point, so this clears the whole buffer. The 0x11
-                    ' reply is expected to be the last thing received.
+                    ' This removes the reply but keeps any bytes after it, so the next message is
+                    ' read on the next pass.
                     While mLstData.Count > tmpLst.Count
                         mLstData.RemoveAt(0)
                     End While
@@ -500,30 +507,35 @@ Public Class ObtaTo
 
     Private Sub SendData(ByVal pData() As Byte)
         ' Bytes are always added to mLstSend first. While there is no socket they stay there and
-        ' go out ahead of the next data sent after reconnecting.
-        mLstSend.AddRange(pData)
-        Try
-            If (mTCP Is Nothing) Then
-                Exit Sub
-            End If
-            SyncLock mTCP
-                While (mLstSend.Count > 0)
-                    Dim Data() As Byte
-                    ' Data is written in chunks of at most SendBufferSize bytes. Each chunk is
-                    ' removed only after its Write returns, so a failed write keeps it for the
-                    ' next call.
-                    If (mLstSend.Count > mTCP.SendBufferSize) Then
-                        Data = mLstSend.GetRange(0, mTCP.SendBufferSize).ToArray
-                    Else
-                        Data = mLstSend.ToArray
-                    End If
-                    mTCP.GetStream.Write(Data, 0, Data.Length)
-                    mLstSend.RemoveRange(0, Data.Length)
-                End While
-            End SyncLock
-        Catch ex As Exception
-
-        End Try
+        ' go out ahead of the next data sent after reconnecting. The lock keeps the threads that
+        ' log and the logging thread from changing mLstSend at the same time.
+        SyncLock mLstSend
+            mLstSend.AddRange(pData)
+            Try
+                If (mTCP Is Nothing) Then
+                    Exit Sub
+                End If
+                SyncLock mTCP
+                    While (mLstSend.Count > 0)
+                        Dim Data() As Byte
+                        ' Data is written in chunks of at most SendBufferSize bytes. Each chunk is
+                        ' removed only after its Write returns, so a failed write keeps it for the
+                        ' next call.
+                        If (mLstSend.Count > mTCP.SendBufferSize) Then
+                            Data = mLstSend.GetRange(0, mTCP.SendBufferSize).ToArray
+                        Else
+                            Data = mLstSend.ToArray
+                        End If
+                        mTCP.GetStream.Write(Data, 0, Data.Length)
+                        mLstSend.RemoveRange(0, Data.Length)
+                    End While
+                End SyncLock
+            Catch ex As Exception
+                ' The connection is lost: dropping the socket makes ProSubThread connect again.
+                mTCP = Nothing
+                mConnected = False
+            End Try
+        End SyncLock
 
     End Sub
 
@@ -581,14 +593,16 @@ Public Class ObtaTo
 
             While mTCP IsNot Nothing And mCanRun And msCanRun
 
-                While mLstItems.Count > 0
-                    ' Entries logged while disconnected are sent first, in their original order.
-                    AddLog(mLstItems.Dequeue)
-                End While
+                SyncLock mLstItems
+                    While mLstItems.Count > 0
+                        ' Entries logged while disconnected are sent first, in their original order.
+                        AddLog(mLstItems.Dequeue)
+                    End While
+                End SyncLock
 
                 ' A ping (version request) is sent every 30 seconds. Math.Abs makes a negative
                 ' difference count as elapsed too.
-                Dim d As Integer = Environment.TickCount - TickPing
+                Dim d As Long = CLng(Environment.TickCount) - TickPing
                 If Math.Abs(d) > 30000 Then
                     TickPing = Environment.TickCount
                     'On demande la version 
