@@ -78,6 +78,11 @@ Public Class DordeZoTests
                 Assert.True(WaitFor(Function() Journals(lHost.Journal)(0).Contains("(Pause) pendant la pause")))
                 lHost.Signal("USR2")
                 Assert.True(WaitFor(Function() Accepts(lHost.Port)))
+                ' A stop while paused still ends the open session.
+                lHost.Signal("USR1")
+                Assert.True(WaitFor(Function() Not Accepts(lHost.Port)))
+                lHost.Signal("TERM")
+                Assert.Equal(FinPrg, lPeer.ReceiveToEnd.Take(2))
             End Using
         End Using
     End Sub

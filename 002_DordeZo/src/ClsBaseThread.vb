@@ -32,7 +32,9 @@ Friend MustInherit Class ClsBaseThread
         Else
             'On créer une collection de thread pour ne pas avoir à maintenir lla lecture de la liste des threads actif
             Dim lLstData As New List(Of ClsBaseThread)
-            lLstData.AddRange(msLstThread)
+            SyncLock msLstThread
+                lLstData.AddRange(msLstThread)
+            End SyncLock
             'Juste pour mettre un flag au thread de s'arreter
             For Each Thread As ClsBaseThread In lLstData
                 Thread.StopThread(False, False)
@@ -91,6 +93,9 @@ Friend MustInherit Class ClsBaseThread
                     ProSubThread()
                 End If
             Catch ex As System.Exception
+                ' An aborted thread would raise the abort again at the end of this block and skip
+                ' Remove, so the abort is cancelled and the thread ends below.
+                If TypeOf ex Is System.Threading.ThreadAbortException Then System.Threading.Thread.ResetAbort()
                 Try
                     'Si ENCORE une fois l'application à toujours le droit de tourner et le thread également alors il faut reboot ce thread
                     'Cela laisse la possibilité à un utilisateur de renvoyer false ou une erreur pour stoper le thread

@@ -186,8 +186,8 @@ Friend Class ClsClient
             If lLocalSocket.Available = 0 Then
                 Sleep(100)
                 'Si le temps entre le dernier paquet reçu et le temp ou le server à envoyer un message de keep alive dépaser alors il faut en envoyer un nouveau
-                If Math.Abs(Environment.TickCount - lOldKeepAlive) > 60000 AndAlso
-                    Math.Abs(Environment.TickCount - lOldKeepAliveAns) > 60000 Then
+                If Math.Abs(CLng(Environment.TickCount) - lOldKeepAlive) > 60000 AndAlso
+                    Math.Abs(CLng(Environment.TickCount) - lOldKeepAliveAns) > 60000 Then
                     ' Flushes entries queued before the log file was opened.
                     If mLstLog.Count > 0 Then
                         WriteLog()
@@ -348,23 +348,23 @@ Friend Class ClsClient
             lstData.Add(ECloseRaison.FinPrg)
             lstData.AddRange(GetByteArray(GetDescription(ECloseRaison.FinPrg)))
             Send(lstData.ToArray)
-            WriteLog(New ClsLogItem("Thread", "Exception non gérée : " & Err.ToString(), EPrio.Erreur))
+            WriteLog(New ClsLogItem("Thread", "Exception non gérée : " & pEx.ToString(), EPrio.Erreur))
             Close()
             Return False
         End If
         'Erreurs gérables
         If TypeOf pEx Is System.Net.Sockets.SocketException Then
-            WriteLog(New ClsLogItem("Thread", "Exception gérée : " & Err.ToString(), EPrio.Erreur))
+            WriteLog(New ClsLogItem("Thread", "Exception gérée : " & pEx.ToString(), EPrio.Erreur))
             Close()
             Return False
         End If
         If TypeOf pEx Is System.Net.Sockets.SocketException Then
-            WriteLog(New ClsLogItem("Thread", "Exception gérée : " & Err.ToString(), EPrio.Erreur))
+            WriteLog(New ClsLogItem("Thread", "Exception gérée : " & pEx.ToString(), EPrio.Erreur))
             Close()
             Return False
         End If
         If TypeOf pEx Is System.Net.Sockets.SocketException Then
-            WriteLog(New ClsLogItem("Thread", "Exception gérée : " & Err.ToString(), EPrio.Erreur))
+            WriteLog(New ClsLogItem("Thread", "Exception gérée : " & pEx.ToString(), EPrio.Erreur))
             Close()
             Return False
         End If
@@ -373,7 +373,7 @@ Friend Class ClsClient
         lstData.Add(ECloseRaison.ProgErr)
         lstData.AddRange(GetByteArray(GetDescription(ECloseRaison.ProgErr)))
         Send(lstData.ToArray)
-        WriteLog(New ClsLogItem("Thread", "Exception non gérée : " & Err.ToString(), EPrio.Erreur))
+        WriteLog(New ClsLogItem("Thread", "Exception non gérée : " & pEx.ToString(), EPrio.Erreur))
         Close()
         Return False
     End Function

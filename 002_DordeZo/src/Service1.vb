@@ -87,7 +87,8 @@ Public Class Service1
 
     Protected Overrides Sub OnStop()
         ' Ajoutez ici le code de procédure d'arrêt du service
-        lListener.CloseListener()
+        ' A paused service has no listener left to close.
+        If lListener IsNot Nothing Then lListener.CloseListener()
         lListener = Nothing
 
         Dim lList As List(Of ClsClient) = ClsBaseThread.GetObjects(Of ClsClient)()
