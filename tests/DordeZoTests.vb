@@ -26,9 +26,12 @@ Friend NotInheritable Class ServiceHost
     End Function
 
     ''' <summary>
-    ''' USR1 pauses, USR2 continues, TERM stops.
+    ''' USR1 pauses, USR2 continues, TERM stops. mono-service hears a signal only while its main
+    ''' thread waits in poll for the next one; one sent while it still handles the last, or before it
+    ''' first waits, is lost.
     ''' </summary>
     Public Sub Signal(ByVal pName As String)
+        WaitFor(Function() File.ReadAllText("/proc/" & Process.Id & "/wchan").Contains("poll"), 5)
         Process.Start("kill", "-" & pName & " " & Process.Id).WaitForExit()
     End Sub
 
