@@ -243,7 +243,7 @@ Friend Class ClsClient
                             '#Programme client, Version, En cas d'erreur : commentaire
                             'On choppe le min de données pour le faire (sans le byte de commande)
                             Dim lstData As New List(Of Byte)
-                            Dim lCo, lSo, lPr As String
+                            Dim lVersion, lProgName, lComment As String
                             ' Parsing a copy leaves mLstData untouched if the message turns out
                             ' incomplete.
                             lstData.AddRange(mLstData)
@@ -251,11 +251,11 @@ Friend Class ClsClient
                             lstData.RemoveAt(0)
                             'Si on à au minimum deux byte de stocker
                             If lstData.Count >= 3 Then
-                                lSo = GetString(lstData)
+                                lProgName = GetString(lstData)
                                 If lstData.Count >= 2 Then
-                                    lCo = GetString(lstData)
+                                    lVersion = GetString(lstData)
                                     If lstData.Count >= 1 Then
-                                        lPr = GetString(lstData)
+                                        lComment = GetString(lstData)
                                         'On retire les potentiels 0 inutile(s)
                                         If lstData.Count = 0 AndAlso mLstData(mLstData.Count - 1) <> 0 Then Exit Select
                                         ' Drops the consumed bytes from the front and keeps any
@@ -265,7 +265,7 @@ Friend Class ClsClient
                                         Loop
                                         'Si le fichier de log n'existe pas pour ce client on le crée
                                         If mStream Is Nothing Then
-                                            CreateLog(lSo, lCo, lPr)
+                                            CreateLog(lProgName, lVersion, lComment)
                                             'On répond au client à partir du moment ou le fichier de log a été créer
                                             lstData.Clear()
                                             lstData.Add(STARTUP_LOG_ANS)

@@ -2,11 +2,11 @@
 Public Class Service1
     Inherits System.ServiceProcess.ServiceBase
 
-#Region "Insté, instance"
+#Region "Instances, instance"
 
     Private components As System.ComponentModel.IContainer
 
-    Private lListener As ClsListener = Nothing
+    Private mListener As ClsListener = Nothing
 
 #End Region
 
@@ -82,14 +82,14 @@ Public Class Service1
     Protected Overrides Sub OnStart(ByVal args() As String)
         ' Ajoutez ici le code de démarrage du service. La méthode OnStart doit retourner une valeur
         ' lorsque la méthode de démarrage se termine.
-        lListener = New ClsListener
+        mListener = New ClsListener
     End Sub
 
     Protected Overrides Sub OnStop()
         ' Ajoutez ici le code de procédure d'arrêt du service
         ' A paused service has no listener left to close.
-        If lListener IsNot Nothing Then lListener.CloseListener()
-        lListener = Nothing
+        If mListener IsNot Nothing Then mListener.CloseListener()
+        mListener = Nothing
 
         Dim lList As List(Of ClsClient) = ClsBaseThread.GetObjects(Of ClsClient)()
 
@@ -106,7 +106,7 @@ Public Class Service1
     End Sub
 
     Protected Overrides Sub OnContinue()
-        lListener = New ClsListener
+        mListener = New ClsListener
     End Sub
 
     ''' <summary>
@@ -114,8 +114,8 @@ Public Class Service1
     ''' client threads are stopped only in OnStop.
     ''' </summary>
     Protected Overrides Sub OnPause()
-        lListener.CloseListener()
-        lListener = Nothing
+        mListener.CloseListener()
+        mListener = Nothing
     End Sub
 
 #End Region
