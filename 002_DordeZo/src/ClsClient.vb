@@ -358,16 +358,6 @@ Friend Class ClsClient
             Close()
             Return False
         End If
-        If TypeOf pEx Is System.Net.Sockets.SocketException Then
-            WriteLog(New ClsLogItem("Thread", "Exception gérée : " & pEx.ToString(), EPrio.Erreur))
-            Close()
-            Return False
-        End If
-        If TypeOf pEx Is System.Net.Sockets.SocketException Then
-            WriteLog(New ClsLogItem("Thread", "Exception gérée : " & pEx.ToString(), EPrio.Erreur))
-            Close()
-            Return False
-        End If
 
         lstData.Add(csCLOSE_LOG)
         lstData.Add(ECloseRaison.ProgErr)

@@ -6,7 +6,7 @@ Friend Class ClsListener
     Private mServerAR As IAsyncResult
 
     Sub New()
-        Dim lIPAddress As New IPAddress(New Byte() {0, 0, 0, 0})
+        Dim lIPAddress As IPAddress = IPAddress.Any
         Dim lServerPort As Integer
         If Not System.Net.IPAddress.TryParse(GetRegKey("ServerIP", "127.0.0.1"), lIPAddress) Then
             lIPAddress = System.Net.IPAddress.Loopback
