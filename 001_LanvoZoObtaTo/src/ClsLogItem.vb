@@ -40,7 +40,7 @@ Friend NotInheritable Class ClsLogItem
     Public Function GetArray() As Byte()
         Dim vRet As New List(Of Byte)
 
-        vRet.Add(CByte(Asc(" "))) 'code
+        vRet.Add(&H20) 'code
         vRet.AddRange(GetByteArray(mSource))
         vRet.AddRange(GetByteArray(mMessage))
         ' A priority value outside 0..255 makes CByte throw.
